@@ -73,10 +73,10 @@ Namespace MailEnable.MailboxSearching
                         Dim key As String = folderPath & "\" & itemId
                         Dim entry As Document = Nothing
                         If Not entries.Remove(key, entry) Then
-                            writer.AddDocument(ReadMessage(file, folderPath, itemId))
+                            writer.AddDocument(ReadMessage(file, key, folderPath, itemId))
                             added += 1
                         ElseIf verify AndAlso entry.Get(StampField) <> Stamp(file) Then
-                            writer.UpdateDocument(New Term(KeyField, key), ReadMessage(file, folderPath, itemId))
+                            writer.UpdateDocument(New Term(KeyField, key), ReadMessage(file, key, folderPath, itemId))
                             updated += 1
                         End If
                     Next
@@ -98,12 +98,12 @@ Namespace MailEnable.MailboxSearching
             Return file.LastWriteTimeUtc.Ticks & ":" & file.Length
         End Function
 
-        Private Function ReadMessage(file As FileInfo, folderPath As String, itemId As String) As Document
+        Private Function ReadMessage(file As FileInfo, key As String, folderPath As String, itemId As String) As Document
             Dim message As MimeMessage = MimeMessage.Load(file.FullName)
             Dim received As DateTime = If(message.Headers.Contains(HeaderId.Date), message.Date.LocalDateTime, file.LastWriteTime)
             Dim attachmentNames As IEnumerable(Of String) = message.Attachments.OfType(Of MimePart)().Select(Function(part) part.FileName)
             Return New Document() From {
-                New StringField(KeyField, folderPath & "\" & itemId, Field.Store.YES),
+                New StringField(KeyField, key, Field.Store.YES),
                 New StoredField(FolderField, folderPath),
                 New StoredField(ItemIdField, itemId),
                 New StoredField(StampField, Stamp(file)),
