@@ -47,8 +47,9 @@ Module Module1
             searchFields = parser.GetOption("f")
         End If
 
+        ' A bare -o optimises the index (below), so only -o:<SearchOrder> sets the order.
         Dim searchOrder As String = "Relevance"
-        If (parser.OptionSpecified("o")) Then
+        If (parser.OptionSpecified("o") AndAlso Not String.IsNullOrEmpty(parser.GetOption("o"))) Then
             searchOrder = parser.GetOption("o")
         End If
 
@@ -76,7 +77,7 @@ Module Module1
         Dim recreate As Boolean = parser.OptionSpecified("r")
         Dim verify As Boolean = parser.OptionSpecified("v")
 
-        Dim optimise As Boolean = parser.OptionSpecified("o")
+        Dim optimise As Boolean = Environment.GetCommandLineArgs().Contains("-o")
 
         If (String.IsNullOrEmpty(mailbox)) Then
             Console.WriteLine("Missing required argument: m.")

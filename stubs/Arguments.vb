@@ -6,7 +6,8 @@ Namespace MailEnable.CommandLine
 
     ''' <summary>
     ''' Options given as -name or -name:value. The value is all that follows the first colon, and when
-    ''' an option is given twice the last one counts. Arguments that don't start with - are passed over.
+    ''' an option is given twice the last value counts: a bare repeat keeps it. Arguments that don't
+    ''' start with - are passed over.
     ''' </summary>
     Public Class Arguments
 
@@ -21,7 +22,7 @@ Namespace MailEnable.CommandLine
             For Each arg As String In args.Skip(1).Where(Function(candidate) candidate.StartsWith("-"))
                 Dim colon As Integer = arg.IndexOf(":"c)
                 If colon < 0 Then
-                    options(arg.Substring(1)) = String.Empty
+                    options.TryAdd(arg.Substring(1), String.Empty)
                 Else
                     options(arg.Substring(1, colon - 1)) = arg.Substring(colon + 1)
                 End If

@@ -110,6 +110,7 @@ Public Class ProgramTests
         Assert.Contains("(re-creating and optimising)", output)
         Assert.Contains("2 added, 0 updated, 0 removed", output)
         Assert.Contains("(re-creating)", RunOnMailbox("-i", "-r", "-v"))
+        Assert.Contains("(updating)", RunOnMailbox("-i", "-o:Date"))
     End Sub
 
     <Fact>
@@ -146,7 +147,7 @@ Public Class ProgramTests
         WriteMessage("Inbox", "may", "Anna <anna@example.com>", "Report", #5/10/2013#, "monthly figures")
         RunOnMailbox("-i")
 
-        Assert.Equal({"may", "mar", "jan"}, Found(RunOnMailbox("-s:report", "-o:Date")).Select(Function(id) id.Substring(6)))
+        Assert.Equal({"may", "mar", "jan"}, Found(RunOnMailbox("-s:report", "-o:Date", "-o")).Select(Function(id) id.Substring(6)))
         Dim output As String = RunOnMailbox("-s:report", "-o:date", "-a:2013-02-01", "-b:2013-06-01")
         Assert.Contains(String.Format("in Body,Subject{0}  after {1} and before {2}...", vbCrLf, #2/1/2013#, #6/1/2013#), output)
         Assert.Equal({"may", "mar"}, Found(output).Select(Function(id) id.Substring(6)))
