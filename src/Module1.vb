@@ -164,29 +164,29 @@ Module Module1
 
         If (index) Then
             Try
-                Dim describId As String = String.Empty
+                Dim description As String = String.Empty
                 Dim options As IndexingOptions = IndexingOptions.UpdateIndex
                 ' Re-creating takes precedence over verifying, so -v has no effect when -r is also
                 ' given. With neither flag the index is updated.
                 If (recreate) Then
-                    describId = "re-creating"
+                    description = "re-creating"
                     options = IndexingOptions.RecreateIndex
                 ElseIf (verify) Then
-                    describId = "verifying"
+                    description = "verifying"
                     options = IndexingOptions.VerifyIndex
                 Else
-                    describId = "updating"
+                    description = "updating"
                     options = IndexingOptions.UpdateIndex
                 End If
 
                 If (optimise) Then
-                    describId += " and optimising"
+                    description += " and optimising"
                     ' Optimising is a flag combined with Or, so it can be added to any of the
                     ' three modes, for example RecreateIndex Or OptimiseIndex.
                     options = options Or IndexingOptions.OptimiseIndex
                 End If
 
-                Console.WriteLine("Indexing {0}@{1} ({2})...", mailbox, postoffice, describId)
+                Console.WriteLine("Indexing {0}@{1} ({2})...", mailbox, postoffice, description)
                 watch.Reset()
                 watch.Start()
 
