@@ -222,7 +222,7 @@ Module Module1
                     If (Not String.IsNullOrEmpty(restrictions)) Then
                         ' Puts the restriction text on its own line, indented by two spaces, under
                         ' the "Searching ..." line.
-                        restrictions = Chr(13) + Chr(10) + "  " + restrictions
+                        restrictions = vbCrLf + "  " + restrictions
                     End If
 
                     Console.WriteLine("Searching {0}@{1} for {2} in {3}{4}...", mailbox, postoffice, search, searchFields, restrictions)
@@ -231,7 +231,7 @@ Module Module1
 
                     ' Fields are sent tab-separated, so "Body,Subject" becomes "Body" and
                     ' "Subject" joined by a tab character.
-                    Dim results As List(Of MailboxItemId) = MailboxSearch.SearchMailbox(postoffice, mailbox, searchFields.Replace(",", Chr(9)), _
+                    Dim results As List(Of MailboxItemId) = MailboxSearch.SearchMailbox(postoffice, mailbox, searchFields.Replace(",", vbTab), _
                         search, 1000, searchOrder, searchAfter, searchBefore, String.Empty)
 
                     watch.Stop()

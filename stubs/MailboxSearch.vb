@@ -124,7 +124,7 @@ Namespace MailEnable.MailboxSearching
         Public Function SearchMailbox(postoffice As String, mailbox As String, fields As String, searchText As String,
                                       maxResults As Integer, order As String, after As DateTime, before As DateTime,
                                       folder As String) As List(Of MailboxItemId)
-            Dim names As String() = fields.Split(Chr(9)).Select(AddressOf FieldName).ToArray()
+            Dim names As String() = fields.Split(vbTab).Select(AddressOf FieldName).ToArray()
             Dim sort As Sort
             If String.IsNullOrEmpty(order) OrElse order.Equals("Relevance", StringComparison.OrdinalIgnoreCase) Then
                 sort = Sort.RELEVANCE
